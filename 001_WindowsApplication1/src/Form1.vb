@@ -29,6 +29,7 @@ Partial Public Class Controller
     Dim keyboardHandler As KeyboardEngine
     Sub New(ByVal RenderTarget As Control, ByVal NativeSize As Rectangle)
         target = RenderTarget
+        nativeRectangle = NativeSize
         ' DirectDraw surfaces can be lost while the window is inactive, so regaining focus
         ' rebuilds the graphics handler.
         AddHandler Me.target.GotFocus, New EventHandler(AddressOf Me.Restore)
@@ -42,5 +43,6 @@ Partial Public Class Controller
 
     Private Sub Restore(ByVal sender As Object, ByVal e As EventArgs)
         graphics = New GraphicsHandler(Me.target, Me.nativeRectangle)
+        PhysicalObject.graphics = Me.graphics
     End Sub
 End Class

@@ -24,6 +24,33 @@ Public Class GraphicsHandler
     Public yMin As Single
     Public yMax As Single
 
+    ''' <summary>
+    ''' Sets up a windowed device on the target: the primary surface, clipped to the target, and a
+    ''' back surface of the native size. The world spans -10000..10000 on both axes.
+    ''' </summary>
+    Public Sub New(ByVal target As Control, ByVal nativeRectangle As Rectangle)
+        Me.target = target
+        Me.nativeRectangle = nativeRectangle
+        xMin = -10000
+        xMax = 10000
+        yMin = -10000
+        yMax = 10000
+
+        graphicsDevice = New Device()
+        graphicsDevice.SetCooperativeLevel(target, CooperativeLevelFlags.Normal)
+        Dim description As New SurfaceDescription()
+        description.SurfaceCaps.PrimarySurface = True
+        surfacePrimary = New Surface(description, graphicsDevice)
+        graphicsClipper = New Clipper(graphicsDevice)
+        graphicsClipper.Window = target
+        surfacePrimary.Clipper = graphicsClipper
+
+        description = New SurfaceDescription()
+        description.SurfaceCaps.OffScreenPlain = True
+        description.Width = nativeRectangle.Width
+        description.Height = nativeRectangle.Height
+        surfaceSecondary = New Surface(description, graphicsDevice)
+    End Sub
 
     ''' <summary>
     ''' Shows the back buffer that all the draw methods write to.
