@@ -26,7 +26,7 @@ Public Class Beam
         Dim normal As Vector2
         Dim normalLengthSq As Double
         Dim dyRight As Double = object2.rightPoint.Y - object1.positionVector.Y
-        Dim distance As Double = Math.Abs(dxLeft * dyRight - dxRight * dyLeft) / Math.Sqrt(dxRight * dxRight + dyRight * dyRight)
+        Dim distance As Double = Math.Abs(dxLeft * dyRight - dxRight * dyLeft) / object2.length
         If distance > object1.radius Then Exit Sub
 
         Dim projection As Double

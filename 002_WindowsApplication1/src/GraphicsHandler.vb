@@ -19,6 +19,34 @@ Public Class GraphicsHandler
     Public yMin As Double
     Public yMax As Double
 
+    ''' <summary>
+    ''' Sets up a windowed device on the target: the primary surface, clipped to the target, and a
+    ''' back surface of the native size. The world spans -10000..10000 on both axes.
+    ''' </summary>
+    Public Sub New(ByVal target As Control, ByVal nativeRectangle As Rectangle)
+        Me.target = target
+        Me.nativeRectangle = nativeRectangle
+        xMin = -10000
+        xMax = 10000
+        yMin = -10000
+        yMax = 10000
+
+        graphicsDevice = New Device()
+        graphicsDevice.SetCooperativeLevel(target, CooperativeLevelFlags.Normal)
+        Dim description As New SurfaceDescription()
+        description.SurfaceCaps.PrimarySurface = True
+        surfacePrimary = New Surface(description, graphicsDevice)
+        graphicsClipper = New Clipper(graphicsDevice)
+        graphicsClipper.Window = target
+        surfacePrimary.Clipper = graphicsClipper
+
+        description = New SurfaceDescription()
+        description.SurfaceCaps.OffScreenPlain = True
+        description.Width = nativeRectangle.Width
+        description.Height = nativeRectangle.Height
+        surfaceSecondary = New Surface(description, graphicsDevice)
+    End Sub
+
     Public Sub Flip()
         ' Nothing is flipped before the control's window exists.
         If Not target.Created Then Exit Sub
@@ -51,6 +79,7 @@ Public Class GraphicsHandler
         ' Only the centre is tested, so a circle whose centre is off screen is not drawn at
         ' all.
         If isOutsideOfScreen(x, y) Then Exit Sub
+        surfaceSecondary.ForeColor = col
         surfaceSecondary.DrawCircle(x, y, r)
     End Sub
 
