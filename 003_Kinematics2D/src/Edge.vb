@@ -47,4 +47,34 @@ Public Class Edge
         recalculateBoundingBox()
     End Sub
 
+    ''' <summary>
+    ''' Bounces a vertex off the edge's line; the edge stands still, as if infinitely heavy. The
+    ''' normal is the edge's direction turned a quarter turn clockwise, or anticlockwise when
+    ''' leftHandedNormal is set, and points to the side where the vertex belongs. Within its radius
+    ''' plus distanceThreshold of the line, the vertex is put back at its radius; if it moves toward
+    ''' the edge, its velocity along the normal is reversed and scaled by the restitution, and the
+    ''' result is True. Only a modifiable vertex is changed.
+    ''' </summary>
+    Public Shared Function handleCollision(ByVal vertex As Vertex, ByVal edge As Edge) As Boolean
+        Dim normal As New Vector2(edge.leftToRightVec.Y / edge.length, -edge.leftToRightVec.X / edge.length)
+        If edge.leftHandedNormal Then
+            normal = -normal
+        End If
+        Dim distance As Single = Vector2.Dot(vertex.positionVector - edge.leftPoint, normal)
+        If distance > vertex.radius + edge.distanceThreshold Then
+            Return False
+        End If
+        If vertex.modifiable And distance < vertex.radius Then
+            vertex.positionVector += normal * (vertex.radius - distance)
+        End If
+        Dim velocityAlongNormal As Single = Vector2.Dot(vertex.velocity, normal)
+        If velocityAlongNormal >= 0 Then
+            Return False
+        End If
+        If vertex.modifiable Then
+            vertex.velocity += normal * (-(1 + coeffcientOfRestitution) * velocityAlongNormal)
+        End If
+        Return True
+    End Function
+
 End Class

@@ -3,6 +3,10 @@ Imports Microsoft.DirectX
 Public Class Ellipse
     Inherits Vertex
 
+    Sub New(ByVal color As System.Drawing.Color)
+        MyBase.New(color)
+    End Sub
+
     Public Overrides Sub advancePosition(ByVal deltaTime As Single)
         MyBase.advancePosition(deltaTime)
         'apply angular momentum

@@ -41,10 +41,38 @@ Public Class GraphicsHandler
 
     Public backgroundSurface As BitmapObject
 
+    ''' <summary>
+    ''' Sets up a windowed device on the target: the primary surface, clipped to the target, a back
+    ''' surface of the native size, and the background bitmap that each frame starts from.
+    ''' </summary>
+    Public Sub New(ByVal target As Control, ByVal nativeRectangle As Rectangle, ByVal internalRectangle As InternalDimensions)
+        Me.target = target
+        Me.nativeRectangle = nativeRectangle
+        Me.internalRectangle = internalRectangle
+
+        graphicsDevice = New Device()
+        graphicsDevice.SetCooperativeLevel(target, CooperativeLevelFlags.Normal)
+        Dim description As New SurfaceDescription()
+        description.SurfaceCaps.PrimarySurface = True
+        surfacePrimary = New Surface(description, graphicsDevice)
+        graphicsClipper = New Clipper(graphicsDevice)
+        graphicsClipper.Window = target
+        surfacePrimary.Clipper = graphicsClipper
+
+        description = New SurfaceDescription()
+        description.SurfaceCaps.OffScreenPlain = True
+        description.Width = nativeRectangle.Width
+        description.Height = nativeRectangle.Height
+        surfaceSecondary = New Surface(description, graphicsDevice)
+
+        backgroundSurface = New BitmapObject(My.Resources.background, graphicsDevice)
+    End Sub
+
     Public Sub takeScreenshot()
         Dim deviceContext As IntPtr = surfacePrimary.GetDC()
         Dim outputBitmap As New Bitmap(nativeRectangle.Width, nativeRectangle.Height, Imaging.PixelFormat.Format24bppRgb)
         Dim bitmapObjectOutput As New BitmapObject(outputBitmap, graphicsDevice)
+        Graphics.FromImage(outputBitmap).CopyFromScreen(target.PointToScreen(Point.Empty), Point.Empty, nativeRectangle.Size)
         outputBitmap.Save("screenshot.bmp")
     End Sub
 
@@ -188,6 +216,15 @@ Public Class GraphicsHandler
 
             drawCircle(x0, y0, 10, color)
         Next
+    End Sub
+    ''' <summary>
+    ''' The outline of the box with world corners (x1, y1) and (x2, y2).
+    ''' </summary>
+    Public Sub drawBox(ByVal x1 As Single, ByVal y1 As Single, ByVal x2 As Single, ByVal y2 As Single, ByVal color As Color)
+        drawLine(New Vector2(x1, y1), New Vector2(x2, y1), color)
+        drawLine(New Vector2(x2, y1), New Vector2(x2, y2), color)
+        drawLine(New Vector2(x2, y2), New Vector2(x1, y2), color)
+        drawLine(New Vector2(x1, y2), New Vector2(x1, y1), color)
     End Sub
     Public Sub drawConsoleText(ByVal text As String)
         surfaceSecondary.ForeColor = Color.LightCyan

@@ -38,6 +38,7 @@ Public Class MainForm
         ' The Object is converted to Boolean here. Only then do trace messages, including the E1
         ' and E2 terminations, reach a file; File.Create overwrites an existing file.
         If isDebugging Then
+            Trace.AutoFlush = True
             Trace.Listeners.Add(New TextWriterTraceListener(System.IO.File.Create("Runtime report " & tempString & ".txt")))
         End If
 
