@@ -7,12 +7,12 @@ Public Class ProgramTests
     Public Sub TheLoopMovesAndDrawsTheSpheresUntilEscapeClosesTheWindow()
         Dim form As New Form1()
         Dim redAt As New List(Of PointF?)
-        RunWindow(form, 400, 12, Sub(tick)
-                                     If tick = 2 Or tick = 4 Then redAt.Add(Centre(Capture(form), Color.Red))
-                                     If tick = 5 Then SendKey(form, Keys.Escape, True)
-                                 End Sub)
+        Dim closedByEscape As Boolean = RunWindow(form, 400, 12, Sub(tick)
+                                                                     If tick = 2 Or tick = 4 Then redAt.Add(Centre(Capture(form), Color.Red))
+                                                                     If tick = 5 Then SendKey(form, Keys.Escape, True)
+                                                                 End Sub)
 
-        Assert.True(form.IsDisposed)
+        Assert.True(closedByEscape)
         Assert.True(redAt.TrueForAll(Function(p) p.HasValue))
         Assert.NotEqual(redAt(0), redAt(1))
     End Sub

@@ -7,12 +7,12 @@ Public Class ProgramTests
     Public Sub TheLoopMovesAndDrawsTheSpheresUntilEscapeClosesTheWindow()
         Dim form As New Form1()
         Dim spheresAt As New List(Of PointF?)
-        RunWindow(form, 400, 12, Sub(tick)
-                                     If tick = 2 Or tick = 4 Then spheresAt.Add(Centre(Capture(form), Color.White))
-                                     If tick = 5 Then SendKey(form, Keys.Escape, True)
-                                 End Sub)
+        Dim closedByEscape As Boolean = RunWindow(form, 400, 12, Sub(tick)
+                                                                     If tick = 2 Or tick = 4 Then spheresAt.Add(Centre(Capture(form), Color.White))
+                                                                     If tick = 5 Then SendKey(form, Keys.Escape, True)
+                                                                 End Sub)
 
-        Assert.True(form.IsDisposed)
+        Assert.True(closedByEscape)
         Assert.True(spheresAt.TrueForAll(Function(p) p.HasValue))
         Assert.NotEqual(spheresAt(0), spheresAt(1))
     End Sub

@@ -7,10 +7,11 @@ Imports System.Reflection
 Public Module FormHarness
 
     ''' <summary>
-    ''' Shows the form and returns once its loop has closed it, or after the given number of ticks.
-    ''' Each tick calls tick with its number, starting at 1.
+    ''' Shows the form and returns once its loop has ended, or closes it after the given number of
+    ''' ticks. Each tick calls tick with its number, starting at 1. Returns False when the form had
+    ''' to be closed after the last tick.
     ''' </summary>
-    Public Sub RunWindow(ByVal form As Form, ByVal interval As Integer, ByVal lastTick As Integer, ByVal tick As Action(Of Integer))
+    Public Function RunWindow(ByVal form As Form, ByVal interval As Integer, ByVal lastTick As Integer, ByVal tick As Action(Of Integer)) As Boolean
         Dim count As Integer = 0
         Using timer As New Timer() With {.Interval = interval}
             AddHandler timer.Tick, Sub()
@@ -27,7 +28,8 @@ Public Module FormHarness
                 Application.DoEvents()
             Loop
         End Using
-    End Sub
+        Return count <= lastTick
+    End Function
 
     ''' <summary>Raises the key event that a key press or release in the window raises.</summary>
     Public Sub SendKey(ByVal form As Form, ByVal key As Keys, ByVal down As Boolean)
