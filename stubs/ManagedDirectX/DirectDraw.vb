@@ -147,13 +147,9 @@ Namespace Microsoft.DirectX.DirectDraw
             Paint(Sub(g) g.DrawImageUnscaled(source.canvas, 0, 0))
         End Sub
 
-        ''' <summary>A GDI+ device context on the bitmap, or on the clipper's window for the primary surface.</summary>
+        ''' <summary>A GDI+ device context on the clipper's window; only the primary surface is asked for one.</summary>
         Public Function GetDC() As IntPtr
-            If canvas Is Nothing Then
-                contextGraphics = Clipper.Window.CreateGraphics()
-            Else
-                contextGraphics = Graphics.FromImage(canvas)
-            End If
+            contextGraphics = Clipper.Window.CreateGraphics()
             Return contextGraphics.GetHdc()
         End Function
     End Class
