@@ -42,9 +42,10 @@ Public Class ProgramTests
         Dim inside As Boolean = True
         RunWindow(form, 500, 40, Sub(tick)
                                      If startVelocities Is Nothing Then startVelocities = Vertices().ConvertAll(Function(b) b.velocity)
-                                     For Each body As Vertex In Vertices()
-                                         If Not body.velocity.Equals(startVelocities(Vertices().IndexOf(body))) Then bounced.Add(body)
-                                         inside = inside And Math.Abs(body.positionVector.X) < 9500 And Math.Abs(body.positionVector.Y) < 9000
+                                     Dim bodies As List(Of Vertex) = Vertices()
+                                     For i As Integer = 0 To bodies.Count - 1
+                                         If Not bodies(i).velocity.Equals(startVelocities(i)) Then bounced.Add(bodies(i))
+                                         inside = inside And Math.Abs(bodies(i).positionVector.X) < 9500 And Math.Abs(bodies(i).positionVector.Y) < 9000
                                      Next
                                      If bounced.Count = 4 Then form.Close()
                                  End Sub)
