@@ -31,22 +31,27 @@ Public Class Beam
         Dim dist3 As Single = object2.rightPoint.X - object1.positionVector.X
         Dim dist4 As Single = object2.rightPoint.Y - object1.positionVector.Y
 
-        ' Perpendicular distance to the infinite line through the beam, so the ends are not
-        ' checked; e.g. beam (0,0)-(10,0), sphere (5,3): |-15 - 15| / 10 = 3.
+        ' Perpendicular distance to the line through the beam; e.g. beam (0,0)-(10,0), sphere
+        ' (5,3): |-15 - 15| / 10 = 3. A centre beyond either end projects outside 0..length^2.
         Dim distance As Single = Math.Abs(dist1 * dist4 - dist3 * dist2) / object2.length
+        Dim projection As Single = dist1 * object2.leftToRightVec.X + dist2 * object2.leftToRightVec.Y
         Dim beamNormal As Vector2
 
 
         'No Collision
-        If distance > object1.radius Then
+        If distance > object1.radius Or projection < 0 Or projection > object2.length * object2.length Then
         Else
             ' The beam direction turned a quarter turn. Its sign does not matter, because the
             ' impulse is taken along its dot product.
             beamNormal = New Vector2(object2.rightPoint.Y - object2.leftPoint.Y, -object2.rightPoint.X + object2.leftPoint.X)
             beamNormal.Normalize()
+            ' A sphere already moving away from the beam's line is left as it is.
+            If Vector2.Dot(object1.velocity, beamNormal) * (dist1 * beamNormal.X + dist2 * beamNormal.Y) > 0 Then
+                Exit Sub
+            End If
 
-            'Partial Collision
-            If distance < object1.radius Then
+            'Partial Collision, pushed back only when the sphere moves
+            If distance < object1.radius And Vector2.Length(object1.velocity) > 0 Then
                 Dim correction As Vector2 = object1.velocity
                 correction.Normalize()
                 ' The sphere is pushed back against its velocity by the overlap depth.

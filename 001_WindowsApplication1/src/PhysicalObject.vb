@@ -191,9 +191,9 @@ Public Class PhysicalObject
 
         If a = 0 Then
             t2 = (y2 - y1) / f
-            ' With matching y velocity and acceleration the y gap never changes, so t1 alone
-            ' decides.
-            If f = 0 Then
+            ' With matching y velocity and acceleration the y gap never changes; when it is
+            ' already closed, t1 alone decides.
+            If f = 0 And y2 = y1 Then
                 t2 = t1
             End If
         Else
@@ -215,6 +215,8 @@ Public Class PhysicalObject
         If t1 > 0 And t2 > 0 And t1 = t2 Then
             xCollision = CSng(0.5 * b * t1 * t1 + vx1 * t1 + x1)
             yCollision = CSng(0.5 * c * t2 * t2 + vy1 * t2 + y1)
+        Else
+            Exit Sub
         End If
         If xCollision > 10000 Or xCollision < -10000 Or yCollision > 10000 Or yCollision < -10000 Then
         Else

@@ -33,12 +33,16 @@ Public Class Beam
         Dim impulse As Double
         Dim relativePosition As Vector2 = Vector2.Subtract(object1.positionVector, object2.leftPoint)
         projection = Vector2.Dot(relativePosition, object2.leftToRightVec)
+        ' A centre beyond either end of the beam does not touch it.
+        If projection < 0 Or projection > object2.length ^ 2 Then Exit Sub
         normal = Vector2.Subtract(Vector2.Multiply(object2.leftToRightVec, CSng(projection)), relativePosition)
         ' This perpendicular is not normalized; its length equals the beam length, e.g. a beam
         ' from (0,0) to (4,0) gives (0,-4).
         normal = New Vector2(object2.rightPoint.Y - object2.leftPoint.Y, -object2.rightPoint.X + object2.leftPoint.X)
         Dim relativeVelocity As Vector2 = Vector2.Subtract(object1.velocity, object2.velocity)
         Dim velocityAlongNormal As Double = Vector2.Dot(relativeVelocity, normal)
+        ' A sphere already moving away from the beam's line keeps its velocity.
+        If velocityAlongNormal * Vector2.Dot(relativePosition, normal) > 0 Then Exit Sub
         normalLengthSq = Vector2.Dot(normal, normal)
         ' 1.8 is one plus a restitution of 0.8. Dividing by normalLengthSq offsets the
         ' unnormalized normal, so the velocity change does not depend on beam length. Both

@@ -26,7 +26,7 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub BeamImpulseReflectsTheNormalVelocityOfASphereWithinItsRadiusOnly()
+    Public Sub BeamImpulseReflectsOnlyASphereThatApproachesWithinItsRadiusBetweenTheEnds()
         Dim floor As New Beam(New Vector2(0, 0), New Vector2(10, 0))
         Dim touching As New Sphere(Color.White) With {.mass = 1, .radius = 1, .positionVector = New Vector2(5, 1), .velocity = New Vector2(0, -5)}
         Beam.handleCollisionImpulse(touching, floor)
@@ -36,6 +36,34 @@ Public Class RuleTests
         Beam.handleCollisionImpulse(above, floor)
         Assert.Equal(-5.0F, above.velocity.Y)
         Assert.Equal(3.0F, above.positionVector.Y)
+
+        Dim beyondTheEnd As New Sphere(Color.White) With {.mass = 1, .radius = 1, .positionVector = New Vector2(11.5, 0.5), .velocity = New Vector2(0, -5)}
+        Beam.handleCollisionImpulse(beyondTheEnd, floor)
+        Assert.Equal(-5.0F, beyondTheEnd.velocity.Y)
+
+        Dim leaving As New Sphere(Color.White) With {.mass = 1, .radius = 1, .positionVector = New Vector2(5, 0.5), .velocity = New Vector2(0, 5)}
+        Beam.handleCollisionImpulse(leaving, floor)
+        Assert.Equal(5.0F, leaving.velocity.Y)
+        Assert.Equal(0.5F, leaving.positionVector.Y)
+
+        Dim resting As New Sphere(Color.White) With {.mass = 1, .radius = 1, .positionVector = New Vector2(5, 0.5)}
+        Beam.handleCollisionImpulse(resting, floor)
+        Assert.Equal(New Vector2(5, 0.5), resting.positionVector)
+    End Sub
+
+    <Fact>
+    Public Sub TheParabolicMeetingPointIsMarkedOnlyWhenBothAxesLineUpAtOnce()
+        PhysicalObject.graphics = New GraphicsHandler(New Control(), New Rectangle(0, 0, 2000, 1000))
+        Dim canvas As Bitmap = CType(GetType(DirectDraw.Surface).GetField("canvas", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(PhysicalObject.graphics.surfaceSecondary), Bitmap)
+        Dim markedNearTheOrigin = Function(velocity1 As Vector2, position2 As Vector2) As Boolean
+                                      PhysicalObject.graphics.blankSecondarySurface()
+                                      PhysicalObject.drawParabolicCollisionPoint(New PhysicalObject() With {.velocity = velocity1}, New PhysicalObject() With {.positionVector = position2})
+                                      Return canvas.GetPixel(1000, 500).ToArgb() = Color.White.ToArgb()
+                                  End Function
+
+        Assert.True(markedNearTheOrigin(New Vector2(1, 1), New Vector2(10, 10)))
+        Assert.False(markedNearTheOrigin(New Vector2(1, 1), New Vector2(10, 5)))
+        Assert.False(markedNearTheOrigin(New Vector2(1, 0), New Vector2(10, 5)))
     End Sub
 
     <Fact>

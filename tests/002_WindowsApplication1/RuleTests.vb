@@ -29,7 +29,7 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub BeamImpulseReflectsWithRestitutionWhateverTheBeamsLengthAndOnlyWithinTheRadius()
+    Public Sub BeamImpulseReflectsWithRestitutionWhateverTheBeamsLengthAndOnlyAnApproachingSphereWithinTheRadiusBetweenTheEnds()
         For Each length As Single In New Single() {10, 100}
             Dim floor As New Beam(New Vector2(0, 0), New Vector2(length, 0)) With {.mass = 1000000000.0}
             Dim nearTheRightEnd As Sphere = NewSphere(length - 2, 1, 0, -5)
@@ -41,6 +41,14 @@ Public Class RuleTests
         Dim above As Sphere = NewSphere(5, 3, 0, -5)
         beam.handleCollisionImpulse(above, beam)
         Assert.Equal(-5.0F, above.velocity.Y)
+
+        Dim beyondTheEnd As Sphere = NewSphere(11.5, 0.5, 0, -5)
+        beam.handleCollisionImpulse(beyondTheEnd, beam)
+        Assert.Equal(-5.0F, beyondTheEnd.velocity.Y)
+
+        Dim leaving As Sphere = NewSphere(5, 0.5, 0, 5)
+        beam.handleCollisionImpulse(leaving, beam)
+        Assert.Equal(5.0F, leaving.velocity.Y)
     End Sub
 
     <Fact>
