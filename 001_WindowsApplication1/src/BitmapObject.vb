@@ -39,6 +39,7 @@ Public Class BitmapObject
     ''' The description must be rebuilt first, because the new surface is sized from it.
     ''' </summary>
     Public Sub RestoreSurface()
+        If _BitmapSurface IsNot Nothing Then _BitmapSurface.Dispose()
         initializeSurfaceDescription()
         initializeSurface()
     End Sub

@@ -42,6 +42,7 @@ Partial Public Class Controller
     End Sub
 
     Private Sub Restore(ByVal sender As Object, ByVal e As EventArgs)
+        graphics.graphicsDevice.Dispose()
         graphics = New GraphicsHandler(Me.target, Me.nativeRectangle)
         PhysicalObject.graphics = Me.graphics
     End Sub

@@ -75,8 +75,8 @@ Public Class GraphicsHandler
     End Sub
 
     Public Sub drawRectangle(ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal col As Color)
-        ' The Rectangle here takes x, y, width and height, so x2 and y2 are passed on as sizes.
-        Me.surfaceSecondary.ColorFill(New Rectangle(x1, y1, x2, y2), col)
+        ' Fills from the corner (x1, y1) to the corner (x2, y2).
+        Me.surfaceSecondary.ColorFill(Rectangle.FromLTRB(x1, y1, x2, y2), col)
     End Sub
 
     Public Sub blankSecondarySurface()

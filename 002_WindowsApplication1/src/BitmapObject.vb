@@ -38,6 +38,7 @@ Public Class BitmapObject
     ''' again whenever the surface must be recreated.
     ''' </summary>
     Public Sub RestoreSurface()
+        If _BitmapSurface IsNot Nothing Then _BitmapSurface.Dispose()
         initializeSurfaceDescription()
         initializeSurface()
     End Sub

@@ -17,6 +17,7 @@ Partial Public Class Controller
     End Sub
 
     Private Sub Restore(ByVal sender As Object, ByVal e As EventArgs)
+        graphics.graphicsDevice.Dispose()
         graphics = New GraphicsHandler(target, nativeRectangle)
     End Sub
 

@@ -63,11 +63,10 @@ Public Class GraphicsHandler
     End Sub
 
     ''' <summary>
-    ''' System.Drawing.Rectangle takes x, y, width, height, so x2 and y2 are used as width and
-    ''' height.
+    ''' Fills from the corner (x1, y1) to the corner (x2, y2).
     ''' </summary>
     Public Sub drawRectangle(ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal col As Color)
-        surfaceSecondary.ColorFill(New Rectangle(x1, y1, x2, y2), col)
+        surfaceSecondary.ColorFill(Rectangle.FromLTRB(x1, y1, x2, y2), col)
     End Sub
 
     Public Sub blankSecondarySurface()

@@ -73,6 +73,7 @@ Public Class GraphicsHandler
         Dim outputBitmap As New Bitmap(nativeRectangle.Width, nativeRectangle.Height, Imaging.PixelFormat.Format24bppRgb)
         Dim bitmapObjectOutput As New BitmapObject(outputBitmap, graphicsDevice)
         Graphics.FromImage(outputBitmap).CopyFromScreen(target.PointToScreen(Point.Empty), Point.Empty, nativeRectangle.Size)
+        surfacePrimary.ReleaseDC(deviceContext)
         outputBitmap.Save("screenshot.bmp")
     End Sub
 
@@ -111,7 +112,7 @@ Public Class GraphicsHandler
         End If
     End Sub
     Public Sub drawRectangle(ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal col As Color)
-        Me.surfaceSecondary.ColorFill(New Rectangle(x1, y1, x2, y2), col)
+        Me.surfaceSecondary.ColorFill(Rectangle.FromLTRB(x1, y1, x2, y2), col)
     End Sub
     ''' <summary>
     ''' Call once per frame before any drawing. It resets the console cursor to the top, and

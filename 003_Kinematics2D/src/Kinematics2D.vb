@@ -33,6 +33,7 @@ Public Class BitmapObject
     ''' again after the DirectDraw surface is replaced.
     ''' </summary>
     Public Sub restoreSurface()
+        If bitmapSurface IsNot Nothing Then bitmapSurface.Dispose()
         surfaceDescription = New SurfaceDescription()
         With surfaceDescription
             .SurfaceCaps.OffScreenPlain = True
@@ -82,6 +83,7 @@ Public Class Controller
     End Sub
 
     Sub Restore(ByVal sender As Object, ByVal e As System.EventArgs)
+        graphics.graphicsDevice.Dispose()
         graphics = New GraphicsHandler(target, nativeRectangle, New InternalDimensions(-10000, 10000, -10000, 10000))
         PhysicalBody.graphics = graphics
     End Sub

@@ -30,9 +30,14 @@ Namespace Microsoft.DirectX.DirectDraw
         Inherits DirectXException
     End Class
 
-    ''' <summary>A windowed device: drawing goes through the surfaces, so the level needs no setting up.</summary>
+    ''' <summary>A windowed device: drawing goes through the surfaces, so the level needs no setting up and disposing frees nothing.</summary>
     Public Class Device
+        Implements IDisposable
+
         Public Sub SetCooperativeLevel(ByVal window As Control, ByVal flags As CooperativeLevelFlags)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -55,6 +60,8 @@ Namespace Microsoft.DirectX.DirectDraw
     End Class
 
     Public Class Surface
+        Implements IDisposable
+
         Public Clipper As Clipper
         Public ForeColor As Color = Color.Black
         ''' <summary>Fills circles and ellipses; while unset they stay hollow.</summary>
@@ -152,6 +159,19 @@ Namespace Microsoft.DirectX.DirectDraw
             contextGraphics = Clipper.Window.CreateGraphics()
             Return contextGraphics.GetHdc()
         End Function
+
+        Public Sub ReleaseDC(ByVal deviceContext As IntPtr)
+            contextGraphics.ReleaseHdc(deviceContext)
+            contextGraphics.Dispose()
+        End Sub
+
+        ''' <summary>Frees the bitmap of an offscreen surface.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If canvas IsNot Nothing Then
+                canvasGraphics.Dispose()
+                canvas.Dispose()
+            End If
+        End Sub
     End Class
 
 End Namespace

@@ -43,6 +43,16 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub ARectangleFillsFromItsFirstCornerToItsSecond()
+        Dim handler As GraphicsHandler = NewHandler()
+        Dim canvas As Bitmap = CType(GetType(DirectDraw.Surface).GetField("canvas", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(handler.surfaceSecondary), Bitmap)
+        handler.surfaceSecondary.ColorFill(Color.Black)
+        handler.drawRectangle(50, 20, 60, 30, Color.Red)
+        Assert.Equal(Color.Red.ToArgb(), canvas.GetPixel(55, 25).ToArgb())
+        Assert.Equal(Color.Black.ToArgb(), canvas.GetPixel(100, 45).ToArgb())
+    End Sub
+
+    <Fact>
     Public Sub VertexCollisionDropsContactsRestsWhenSlowAndBouncesWhenFast()
         Dim incident As Vertex = NewVertex(0, 0, 50, 0), apart As Vertex = NewVertex(500, 0, 0, 0)
         incident.addContact(New Contact With {.contactingBody = apart})
