@@ -80,6 +80,7 @@ Public MustInherit Class PhysicalBody
     Public Sub drawTrajectory2(ByVal deltaTime As Single, ByVal time As Integer, ByVal timeGap As Integer)
         Static phantomVertex As Vertex
         Dim flag As Boolean
+        Dim wasModifiable As Boolean
         If phantomVertex Is Nothing Then
             phantomVertex = New Vertex(Drawing.Color.White)
             phantomVertex.isPhantom = True
@@ -92,7 +93,7 @@ Public MustInherit Class PhysicalBody
             .acceleration.X = Me.acceleration.X
             .acceleration.Y = Me.acceleration.Y
             .mass = Me.mass
-            .radius = 500
+            .radius = If(TypeOf Me Is Vertex, CType(Me, Vertex).radius, 500)
         End With
         For i As Integer = 0 To time  'step in time 
             phantomVertex.advancePosition(deltaTime)
@@ -102,6 +103,7 @@ Public MustInherit Class PhysicalBody
                 End If
                 ' Marks the other body unmodifiable while the phantom is tested, so
                 ' Vertex.handleCollision changes only the phantom's velocity.
+                wasModifiable = body.modifiable
                 body.modifiable = False
                 If TypeOf (body) Is Edge Then
                     flag = Edge.handleCollision(phantomVertex, CType(body, Edge))
@@ -112,7 +114,7 @@ Public MustInherit Class PhysicalBody
                 If TypeOf (body) Is Vertex Then
                     flag = Vertex.handleCollision(phantomVertex, body)
                 End If
-                body.modifiable = True
+                body.modifiable = wasModifiable
             Next
             If i Mod timeGap = 0 Then
                 graphics.drawPoint(phantomVertex.positionVector.X, phantomVertex.positionVector.Y, 10)
@@ -201,8 +203,8 @@ Public MustInherit Class PhysicalBody
         If DA = 0 Then
             t2 = (y2 - y1) / DB
             ' With no relative motion on y, that axis gives no time of its own, so the x time is
-            ' used.
-            If DB = 0 Then
+            ' used when the y positions already match.
+            If DB = 0 And y2 = y1 Then
                 t2 = t1
             End If
         Else
@@ -221,6 +223,8 @@ Public MustInherit Class PhysicalBody
         If t1 > 0 And t2 > 0 And t1 = t2 Then
             cx = 0.5 * Ax1 * t1 * t1 + Vx1 * t1 + x1
             cy = 0.5 * Ay1 * t2 * t2 + Vy1 * t2 + y1
+        Else
+            Exit Sub
         End If
         If cx > 10000 Or cx < -10000 Or cy > 10000 Or cy < -10000 Then
             Exit Sub

@@ -91,6 +91,7 @@ Public Class PhysicalObject
 
         Dim itmediateTime As Integer
         Dim hasCollided As Boolean = False
+        Dim wasModifiable As Boolean
         '------------------------------------------------------------------------------------------------------------------
         If phantomObj Is Nothing Then
             ' The base constructor puts the phantom into objectsRegistry, so isPhantom is what
@@ -107,8 +108,8 @@ Public Class PhysicalObject
             .acceleration.X = Me.acceleration.X
             .acceleration.Y = Me.acceleration.Y
             .mass = Me.mass
-            ' The phantom collides with this radius, not the owner's.
-            .radius = 500
+            ' The phantom collides with the owner's radius.
+            .radius = If(TypeOf Me Is Sphere, CType(Me, Sphere).radius, 500)
         End With
         '------------------------- Initial Settings ----------------------------------------------------------
 
@@ -133,7 +134,8 @@ Public Class PhysicalObject
 
                     ' Marking the registered object unmodifiable makes the impulse code move
                     ' and bounce only the phantom, so the prediction never disturbs the real
-                    ' scene; it is set back to True after the check.
+                    ' scene; it is set back to what it was after the check.
+                    wasModifiable = localObj.modifiable
                     localObj.modifiable = False
 
                     If TypeOf localObj Is Beam Then
@@ -144,7 +146,7 @@ Public Class PhysicalObject
                         hasCollided = Sphere.handleCollisionImpulse(phantomObj, localObj)
                     End If
 
-                    localObj.modifiable = True
+                    localObj.modifiable = wasModifiable
 
                 End If
 
@@ -316,8 +318,9 @@ Public Class PhysicalObject
         b = vy1 - vy2
         If a = 0 Then
             t2 = (y2 - y1) / (b)
-            ' With no relative y motion, y gives no time, so the x time decides.
-            If b = 0 Then t2 = t1
+            ' With no relative y motion, y gives no time, so the x time decides when the y
+            ' positions already match.
+            If b = 0 And y2 = y1 Then t2 = t1
         Else
             c = y1 - y2
             If b = 0 Then
@@ -336,6 +339,8 @@ Public Class PhysicalObject
 
             xCollisionPoint = (0.5 * ax1 * t1 * t1) + (vx1 * t1) + x1
             yCollisionPoint = (0.5 * ay1 * t2 * t2) + (vy1 * t2) + y1
+        Else
+            Exit Sub
         End If
 
 
@@ -419,13 +424,15 @@ Public Class Sphere
         ' Only strictly overlapping spheres are pushed apart. Each modifiable one is put a
         ' radius away from the midpoint of the centres. With radii 1 and 1 and centres at 0
         ' and 1.5, the midpoint is 0.75 and the new centres are -0.25 and 1.75, exactly 2
-        ' apart.
+        ' apart. Against an unmodifiable sphere, its surface point takes the midpoint's place.
         If (dd < (object1.radius + object2.radius) * (object1.radius + object2.radius)) Then
             ' Surface normal is the vector connecing the centers of the the sphere
             surfNormal = object2.positionVector - object1.positionVector
             surfNormal.Normalize()
 
             centerOfContact = 0.5 * (object1.positionVector + object2.positionVector)
+            If Not object2.modifiable Then centerOfContact = object2.positionVector - surfNormal * object2.radius
+            If Not object1.modifiable Then centerOfContact = object1.positionVector + surfNormal * object1.radius
             s = (object1.radius + object2.radius) - Math.Sqrt(dd)
 
             object1toc = -surfNormal * object1.radius

@@ -53,6 +53,33 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub TheParabolicMeetingPointIsMarkedOnlyWhenBothAxesLineUpAtOnce()
+        PhysicalBody.graphics = New GraphicsHandler(New Control(), New Rectangle(0, 0, 2000, 1000), New InternalDimensions(-10000, 10000, -10000, 10000))
+        Dim canvas As Bitmap = CType(GetType(DirectDraw.Surface).GetField("canvas", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(PhysicalBody.graphics.surfaceSecondary), Bitmap)
+        Dim markedNearTheOrigin = Function(velocity1 As Vector2, position2 As Vector2) As Boolean
+                                      PhysicalBody.graphics.surfaceSecondary.ColorFill(Color.Black)
+                                      PhysicalBody.drawParabolicCollisionPoint(NewVertex(0, 0, velocity1.X, velocity1.Y), NewVertex(position2.X, position2.Y, 0, 0))
+                                      Return canvas.GetPixel(1000, 500).ToArgb() = Color.White.ToArgb()
+                                  End Function
+
+        Assert.True(markedNearTheOrigin(New Vector2(1, 1), New Vector2(10, 10)))
+        Assert.False(markedNearTheOrigin(New Vector2(1, 1), New Vector2(10, 5)))
+        Assert.False(markedNearTheOrigin(New Vector2(1, 0), New Vector2(10, 5)))
+    End Sub
+
+    <Fact>
+    Public Sub ThePathPreviewUsesTheBodysOwnSizeAndLeavesAFixedBodyFixed()
+        PhysicalBody.graphics = NewHandler()
+        Dim mover As Vertex = NewVertex(0, 0, 1000, 0), fixedBody As Vertex = NewVertex(1000, 400, 0, 0)
+        fixedBody.modifiable = False
+        mover.drawTrajectory2(0.016, 60, 6)
+
+        Dim phantom As PhysicalBody = PhysicalBody.globalObjectsRegistry.First(Function(b) b.isPhantom)
+        Assert.Equal(0.0F, phantom.positionVector.Y)
+        Assert.False(fixedBody.modifiable)
+    End Sub
+
+    <Fact>
     Public Sub VertexCollisionDropsContactsRestsWhenSlowAndBouncesWhenFast()
         Dim incident As Vertex = NewVertex(0, 0, 50, 0), apart As Vertex = NewVertex(500, 0, 0, 0)
         incident.addContact(New Contact With {.contactingBody = apart})
