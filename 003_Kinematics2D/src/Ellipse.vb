@@ -12,7 +12,7 @@ Public Class Ellipse
         'apply angular momentum
         angularMomentum += torque * deltaTime
         'apply angular velocity
-        angularVelocity += (angularMomentum / getMomentOfInertiaAboutCenterOfMass())
+        angularVelocity = (angularMomentum / getMomentOfInertiaAboutCenterOfMass())
         'calculate change in angular displacement
         Static angularDisplacement As Single
         angularDisplacement = angularVelocity * deltaTime

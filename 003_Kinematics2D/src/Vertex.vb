@@ -52,7 +52,7 @@ Public Class Vertex
 
     Public Function getMomentOfInertiaAboutCenterOfMass() As Single
         'For a solid sphere
-        Return mass * radius * radius * 4 / 3
+        Return mass * radius * radius * 2 / 5
     End Function
 
     Public Shared Function identifyCollision(ByVal sphere As Vertex, ByVal PhysicalBody As PhysicalBody) As CollisionDescriptor
@@ -140,14 +140,14 @@ Public Class Vertex
                 Dim newContact As New Contact
                 newContact.contactingBody = reflectingVertex
                 newContact.reactionaryForce = actionForce
-                newContact.contactPoint = incidentVertex.positionVector - normal * incidentVertex.radius
+                newContact.contactPoint = incidentVertex.positionVector + normal * incidentVertex.radius
                 incidentVertex.addContact(newContact)
             End If
             If Not reflectingVertex.contactsBody(incidentVertex) Then
                 Dim newContact As New Contact
                 newContact.contactingBody = incidentVertex
                 newContact.reactionaryForce = actionForce
-                newContact.contactPoint = incidentVertex.positionVector - normal * incidentVertex.radius
+                newContact.contactPoint = incidentVertex.positionVector + normal * incidentVertex.radius
                 reflectingVertex.addContact(newContact)
             End If
             ' Returns False so that advancePosition does not shrink its step for a resting
@@ -203,6 +203,7 @@ Public Class Vertex
         Static iterationCounter As Integer
         Dim actualDisplacementVector As Vector2
         intermitentCollisionDeltatime = deltaTime
+        intermitentCollisionFlag = True
         With intermitentVertex
             .mass = Me.mass
             .centerOfMass = Me.centerOfMass

@@ -151,14 +151,26 @@ Public Class RuleTests
         Dim free As Vertex = NewVertex(0, 5000, 0, -2000)
         free.advancePosition(0.016)
         Assert.Equal(4968.0F, free.positionVector.Y, 3)
+
+        free.positionVector = New Vector2(500, 120)
+        free.velocity = New Vector2(0, -2000)
+        free.advancePosition(0.016)
+        Assert.Equal(112.0F, free.positionVector.Y, 3)
     End Sub
 
     <Fact>
-    Public Sub AForceOnAnEllipseOffItsCentreAddsTorque()
+    Public Sub AForceOnAnEllipseOffItsCentreAddsTorqueAndASteadySpin()
         Dim ellipse As New Ellipse(Color.White) With {.mass = 1, .radius = 100}
         ellipse.applyForce(New Vector2(0, 2), New Vector2(1, 0))
         Assert.Equal(2.0F, ellipse.torque)
         Assert.Equal(2.0F, ellipse.acceleration.Y)
+
+        ellipse.advancePosition(0.016)
+        Dim spin As Single = ellipse.angularVelocity
+        PhysicalBody.allForcesReset()
+        ellipse.advancePosition(0.016)
+        Assert.NotEqual(0.0F, spin)
+        Assert.Equal(spin, ellipse.angularVelocity)
     End Sub
 
     <Fact>
