@@ -54,7 +54,7 @@ Public Class RuleTests
     <Fact>
     Public Sub TheParabolicMeetingPointIsMarkedOnlyWhenBothAxesLineUpAtOnce()
         PhysicalObject.graphics = New GraphicsHandler(New Control(), New Rectangle(0, 0, 2000, 1000))
-        Dim canvas As Bitmap = CType(GetType(DirectDraw.Surface).GetField("canvas", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(PhysicalObject.graphics.surfaceSecondary), Bitmap)
+        Dim canvas As Bitmap = FormHarness.Canvas(PhysicalObject.graphics.surfaceSecondary)
         Dim markedNearTheOrigin = Function(velocity1 As Vector2, position2 As Vector2) As Boolean
                                       PhysicalObject.graphics.blankSecondarySurface()
                                       PhysicalObject.drawParabolicCollisionPoint(New PhysicalObject() With {.velocity = velocity1}, New PhysicalObject() With {.positionVector = position2})

@@ -32,7 +32,7 @@ Public Class RuleTests
     <Fact>
     Public Sub ACircleIsSkippedWhenItsCentreIsOffScreen()
         Dim handler As GraphicsHandler = NewHandler()
-        Dim canvas As Bitmap = CType(GetType(DirectDraw.Surface).GetField("canvas", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(handler.surfaceSecondary), Bitmap)
+        Dim canvas As Bitmap = FormHarness.Canvas(handler.surfaceSecondary)
         handler.surfaceSecondary.ColorFill(Color.Black)
 
         handler.drawCircle(10500, 0, 3000, Color.Red)
@@ -45,7 +45,7 @@ Public Class RuleTests
     <Fact>
     Public Sub ARectangleFillsFromItsFirstCornerToItsSecond()
         Dim handler As GraphicsHandler = NewHandler()
-        Dim canvas As Bitmap = CType(GetType(DirectDraw.Surface).GetField("canvas", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(handler.surfaceSecondary), Bitmap)
+        Dim canvas As Bitmap = FormHarness.Canvas(handler.surfaceSecondary)
         handler.surfaceSecondary.ColorFill(Color.Black)
         handler.drawRectangle(50, 20, 60, 30, Color.Red)
         Assert.Equal(Color.Red.ToArgb(), canvas.GetPixel(55, 25).ToArgb())
@@ -55,7 +55,7 @@ Public Class RuleTests
     <Fact>
     Public Sub TheParabolicMeetingPointIsMarkedOnlyWhenBothAxesLineUpAtOnce()
         PhysicalBody.graphics = New GraphicsHandler(New Control(), New Rectangle(0, 0, 2000, 1000), New InternalDimensions(-10000, 10000, -10000, 10000))
-        Dim canvas As Bitmap = CType(GetType(DirectDraw.Surface).GetField("canvas", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(PhysicalBody.graphics.surfaceSecondary), Bitmap)
+        Dim canvas As Bitmap = FormHarness.Canvas(PhysicalBody.graphics.surfaceSecondary)
         Dim markedNearTheOrigin = Function(velocity1 As Vector2, position2 As Vector2) As Boolean
                                       PhysicalBody.graphics.surfaceSecondary.ColorFill(Color.Black)
                                       PhysicalBody.drawParabolicCollisionPoint(NewVertex(0, 0, velocity1.X, velocity1.Y), NewVertex(position2.X, position2.Y, 0, 0))

@@ -46,6 +46,11 @@ Public Module FormHarness
         Return shot
     End Function
 
+    ''' <summary>The bitmap that the stand-in's offscreen surface draws into.</summary>
+    Public Function Canvas(ByVal surface As DirectDraw.Surface) As Bitmap
+        Return CType(GetType(DirectDraw.Surface).GetField("canvas", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(surface), Bitmap)
+    End Function
+
     ''' <summary>The mean position of the pixels of one colour, or Nothing where there are none.</summary>
     Public Function Centre(ByVal shot As Bitmap, ByVal color As Color) As PointF?
         Dim sumX, sumY, count As Double
