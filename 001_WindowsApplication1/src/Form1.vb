@@ -5,7 +5,7 @@ Imports System.Drawing
 Imports System.Windows.Forms
 
 Public Class Form1
-    Public Shared DTest As Controller
+    Public Shared mainController As Controller
 
     Private Sub Form1_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
 
@@ -17,7 +17,7 @@ Public Class Form1
     Private Sub Form1_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         ' The controller is built in Shown rather than Load, so the window already exists when
         ' graphics and input are attached to it.
-        DTest = New Controller(Me, New Rectangle(Me.Left, Me.Top, Me.ClientSize.Width, Me.ClientSize.Height))
+        mainController = New Controller(Me, New Rectangle(Me.Left, Me.Top, Me.ClientSize.Width, Me.ClientSize.Height))
     End Sub
 
 End Class

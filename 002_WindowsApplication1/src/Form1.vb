@@ -1,5 +1,5 @@
 Public Class Form1
-    Dim DTest As Controller
+    Dim mainController As Controller
     
 
     Private Sub Form1_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
@@ -15,6 +15,6 @@ Public Class Form1
     ''' position with its client size.
     ''' </summary>
     Private Sub Form1_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
-        DTest = New Controller(Me, New Rectangle(Me.Left, Me.Top, Me.ClientSize.Width, Me.ClientSize.Height))
+        mainController = New Controller(Me, New Rectangle(Me.Left, Me.Top, Me.ClientSize.Width, Me.ClientSize.Height))
     End Sub
 End Class

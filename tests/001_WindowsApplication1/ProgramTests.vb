@@ -24,7 +24,7 @@ Public Class ProgramTests
         Dim redAfterRestore As PointF? = Nothing
         RunWindow(form, 400, 12, Sub(tick)
                                      If tick = 1 Then
-                                         firstHandler = Form1.DTest.graphics
+                                         firstHandler = Form1.mainController.graphics
                                          GetType(Control).GetMethod("OnGotFocus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form, New Object() {EventArgs.Empty})
                                      End If
                                      If tick = 3 Then
@@ -33,8 +33,8 @@ Public Class ProgramTests
                                      End If
                                  End Sub)
 
-        Assert.NotSame(firstHandler, Form1.DTest.graphics)
-        Assert.Same(Form1.DTest.graphics, PhysicalObject.graphics)
+        Assert.NotSame(firstHandler, Form1.mainController.graphics)
+        Assert.Same(Form1.mainController.graphics, PhysicalObject.graphics)
         Assert.True(redAfterRestore.HasValue)
     End Sub
 
