@@ -149,12 +149,12 @@ Public Class PhysicalObject
     ''' </summary>
     Shared Sub drawParabolicCollisionPoint(ByVal object1 As PhysicalObject, ByVal object2 As PhysicalObject)
         Dim a As Single
+        Dim ax1 As Single
+        Dim ay1 As Single
+        Dim ax2 As Single
+        Dim ay2 As Single
         Dim b As Single
         Dim c As Single
-        Dim d As Single
-        Dim e As Single
-        Dim f As Single
-        Dim g As Single
         Dim x1 As Single = object1.positionVector.X
         Dim y1 As Single = object1.positionVector.Y
         Dim x2 As Single = object2.positionVector.X
@@ -166,45 +166,45 @@ Public Class PhysicalObject
         Dim vx2 As Single = object2.velocity.X
         Dim vy2 As Single = object2.velocity.Y
 
-        b = object1.acceleration.X
-        c = object1.acceleration.Y
-        d = object2.acceleration.X
-        e = object2.acceleration.Y
+        ax1 = object1.acceleration.X
+        ay1 = object1.acceleration.Y
+        ax2 = object2.acceleration.X
+        ay2 = object2.acceleration.Y
 
         'Calculate time over which x coordinate lines up
-        a = CSng(0.5 * (b - d))
+        a = CSng(0.5 * (ax1 - ax2))
 
         If a = 0 Then
             ' Equal x accelerations leave a linear equation.
             t1 = (x2 - x1) / (vx1 - vx2)
         Else
-            f = vx1 - vx2
-            g = x1 - x2
-            t1 = (-f + CSng(Math.Sqrt(f * f - 4 * a * g))) / (2 * a)
+            b = vx1 - vx2
+            c = x1 - x2
+            t1 = (-b + CSng(Math.Sqrt(b * b - 4 * a * c))) / (2 * a)
         End If
         graphics.drawConsoleText(CType(t1, String))
 
         'Calculate time over which y coordinate lines up
-        a = CSng(0.5 * (c - e))
+        a = CSng(0.5 * (ay1 - ay2))
 
-        f = vy1 - vy2
+        b = vy1 - vy2
 
         If a = 0 Then
-            t2 = (y2 - y1) / f
+            t2 = (y2 - y1) / b
             ' With matching y velocity and acceleration the y gap never changes; when it is
             ' already closed, t1 alone decides.
-            If f = 0 And y2 = y1 Then
+            If b = 0 And y2 = y1 Then
                 t2 = t1
             End If
         Else
-            g = y1 - y2
+            c = y1 - y2
 
-            If f = 0 Then
-                ' With no linear term, t = sqrt(-g / a).
-                t2 = CSng(Math.Sqrt(-g / a))
+            If b = 0 Then
+                ' With no linear term, t = sqrt(-c / a).
+                t2 = CSng(Math.Sqrt(-c / a))
             Else
                 'Use quadratic formula to solve for t2
-                t2 = (-f + CSng(Math.Sqrt(f * f - 4 * a * g))) / (2 * a)
+                t2 = (-b + CSng(Math.Sqrt(b * b - 4 * a * c))) / (2 * a)
             End If
         End If
         graphics.drawConsoleText(CType(t2, String))
@@ -213,8 +213,8 @@ Public Class PhysicalObject
         Dim yCollision As Single
         ' Both times must be positive and exactly equal.
         If t1 > 0 And t2 > 0 And t1 = t2 Then
-            xCollision = CSng(0.5 * b * t1 * t1 + vx1 * t1 + x1)
-            yCollision = CSng(0.5 * c * t2 * t2 + vy1 * t2 + y1)
+            xCollision = CSng(0.5 * ax1 * t1 * t1 + vx1 * t1 + x1)
+            yCollision = CSng(0.5 * ay1 * t2 * t2 + vy1 * t2 + y1)
         Else
             Exit Sub
         End If
