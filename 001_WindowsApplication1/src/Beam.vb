@@ -26,15 +26,15 @@ Public Class Beam
 
     Shared Sub handleCollisionImpulse(ByVal object1 As Sphere, ByVal object2 As Beam)
 
-        Dim dist1 As Single = object1.positionVector.X - object2.leftPoint.X
-        Dim dist2 As Single = object1.positionVector.Y - object2.leftPoint.Y
-        Dim dist3 As Single = object2.rightPoint.X - object1.positionVector.X
-        Dim dist4 As Single = object2.rightPoint.Y - object1.positionVector.Y
+        Dim dxLeft As Single = object1.positionVector.X - object2.leftPoint.X
+        Dim dyLeft As Single = object1.positionVector.Y - object2.leftPoint.Y
+        Dim dxRight As Single = object2.rightPoint.X - object1.positionVector.X
+        Dim dyRight As Single = object2.rightPoint.Y - object1.positionVector.Y
 
         ' Perpendicular distance to the line through the beam; e.g. beam (0,0)-(10,0), sphere
         ' (5,3): |-15 - 15| / 10 = 3. A centre beyond either end projects outside 0..length^2.
-        Dim distance As Single = Math.Abs(dist1 * dist4 - dist3 * dist2) / object2.length
-        Dim projection As Single = dist1 * object2.leftToRightVec.X + dist2 * object2.leftToRightVec.Y
+        Dim distance As Single = Math.Abs(dxLeft * dyRight - dxRight * dyLeft) / object2.length
+        Dim projection As Single = dxLeft * object2.leftToRightVec.X + dyLeft * object2.leftToRightVec.Y
         Dim beamNormal As Vector2
 
 
@@ -46,7 +46,7 @@ Public Class Beam
             beamNormal = New Vector2(object2.rightPoint.Y - object2.leftPoint.Y, -object2.rightPoint.X + object2.leftPoint.X)
             beamNormal.Normalize()
             ' A sphere already moving away from the beam's line is left as it is.
-            If Vector2.Dot(object1.velocity, beamNormal) * (dist1 * beamNormal.X + dist2 * beamNormal.Y) > 0 Then
+            If Vector2.Dot(object1.velocity, beamNormal) * (dxLeft * beamNormal.X + dyLeft * beamNormal.Y) > 0 Then
                 Exit Sub
             End If
 

@@ -46,23 +46,23 @@ Public Class Sphere
         ElseIf distanceSQ < (object1.radius + object2.radius) * (object1.radius + object2.radius) Then
 
             Dim correction As Vector2
-            Dim correction1 As Vector2
+            Dim midpoint As Vector2
             Dim correction2 As Vector2
 
             correction = Vector2.Subtract(object2.positionVector, object1.positionVector)
             correction.Normalize()
             ' Overlap is undone by placing each centre one radius from the midpoint, ignoring
             ' mass; e.g. (0,0) and (1,0) with radii 1 become -0.5 and 1.5.
-            correction1 = Vector2.Add(object1.positionVector, object2.positionVector)
-            correction1 = Vector2.Multiply(correction1, 0.5F)
+            midpoint = Vector2.Add(object1.positionVector, object2.positionVector)
+            midpoint = Vector2.Multiply(midpoint, 0.5F)
             correction2 = Vector2.Multiply(correction, -object1.radius)
             correction = Vector2.Multiply(correction, object2.radius)
 
-            object1.positionVector = Vector2.Add(correction1, correction2)
-            object2.positionVector = Vector2.Add(correction1, correction)
+            object1.positionVector = Vector2.Add(midpoint, correction2)
+            object2.positionVector = Vector2.Add(midpoint, correction)
         End If
 
-        Dim u2 As Vector2
+        Dim relativeVelocity As Vector2
         Dim impulse As Single
         Dim denom As Single
 
@@ -70,8 +70,8 @@ Public Class Sphere
         un.Y = object2.positionVector.Y - object1.positionVector.Y
         un.Normalize()
 
-        u2 = Vector2.Subtract(object1.velocity, object2.velocity)
-        magnitude = Vector2.Dot(u2, un)
+        relativeVelocity = Vector2.Subtract(object1.velocity, object2.velocity)
+        magnitude = Vector2.Dot(relativeVelocity, un)
         denom = Vector2.Dot(un, un)
 
         ' 1.8 is 1 plus restitution 0.8; e.g. masses 1 and 1 closing at 2 give impulse -1.8 and a
