@@ -35,7 +35,6 @@ Public Class Beam
         projection = Vector2.Dot(relativePosition, object2.leftToRightVec)
         ' A centre beyond either end of the beam does not touch it.
         If projection < 0 Or projection > object2.length ^ 2 Then Exit Sub
-        normal = Vector2.Subtract(Vector2.Multiply(object2.leftToRightVec, CSng(projection)), relativePosition)
         ' This perpendicular is not normalized; its length equals the beam length, e.g. a beam
         ' from (0,0) to (4,0) gives (0,-4).
         normal = New Vector2(object2.rightPoint.Y - object2.leftPoint.Y, -object2.rightPoint.X + object2.leftPoint.X)
