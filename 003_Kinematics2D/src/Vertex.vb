@@ -155,10 +155,10 @@ Public Class Vertex
             Return False
         End If
         Static projectionOfV As Single
-        Static full_mass_1, full_mass_2 As Single
+        Static invMass1, invMass2 As Single
         ' mass must be non-zero.
-        full_mass_1 = 1 / (incidentVertex.mass)
-        full_mass_2 = 1 / (reflectingVertex.mass)
+        invMass1 = 1 / (incidentVertex.mass)
+        invMass2 = 1 / (reflectingVertex.mass)
         ' The impulse is j = -(1+e)*(vrel·n)/(1/m1 + 1/m2), since n·n = 1. For example, with m1 =
         ' m2 = 1, e = 0.8 and vrel·n = 10, j = -9: the incident body loses 9 along n and the other
         ' gains 9.
@@ -167,16 +167,16 @@ Public Class Vertex
         ' impulse. In the example above, 10 toward becomes 8 away.
         If Not reflectingVertex.modifiable Then
             'mimics the concept of relative... not sure if this is fully correct
-            full_mass_2 = 0
+            invMass2 = 0
         End If
         Static term As Single
-        term = Vector2.Dot(normal, normal * (full_mass_1 + full_mass_2))
+        term = Vector2.Dot(normal, normal * (invMass1 + invMass2))
         Dim j As Single = projectionOfV / term
         If incidentVertex.modifiable Then
-            incidentVertex.velocity += normal * (j * full_mass_1)
+            incidentVertex.velocity += normal * (j * invMass1)
         End If
         If reflectingVertex.modifiable Then
-            reflectingVertex.velocity += normal * (-j * full_mass_2)
+            reflectingVertex.velocity += normal * (-j * invMass2)
         End If
         ' A bounce ends any resting contact between the two bodies.
         If incidentVertex.contactsBody(reflectingVertex) Then
