@@ -66,10 +66,10 @@ Public Class Vertex
     ''' </summary>
     Public Overrides Sub recalculateBoundingBox()
         Try
-            boundingRectangle.X = CType(positionVector.X - radius, Single)
-            boundingRectangle.Y = CType(positionVector.Y - radius, Single)
-            boundingRectangle.Width = CType(radius * 2, Single)
-            boundingRectangle.Height = CType(radius * 2, Single)
+            boundingRectangle.X = CInt(positionVector.X - radius)
+            boundingRectangle.Y = CInt(positionVector.Y - radius)
+            boundingRectangle.Width = CInt(radius * 2)
+            boundingRectangle.Height = CInt(radius * 2)
         Catch ex As OverflowException
             Trace.TraceError("E4: " & DateTime.Now())
             Trace.TraceError("Terminated")
