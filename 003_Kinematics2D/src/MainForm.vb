@@ -15,13 +15,13 @@ Public Class MainForm
     Private Sub Form1_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
     End Sub
 
-    Public Shared isDebugging As Object = False
+    Public Shared isDebugging As Boolean = False
 
     Private Sub Form1_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
 
         ' Builds a time stamp without zero padding for the report file name, so each run started
         ' in a different second writes its own file.
-        Dim tempString As New String(CType("", Char()))
+        Dim tempString As String = ""
         With Date.Now
             tempString &= CStr(.Month)
             tempString &= "-"
@@ -35,8 +35,8 @@ Public Class MainForm
             tempString &= "-"
             tempString &= CStr(.Second)
         End With
-        ' The Object is converted to Boolean here. Only then do trace messages, including the E1
-        ' and E2 terminations, reach a file; File.Create overwrites an existing file.
+        ' Trace messages, including the E1 and E2 terminations, reach a file only while
+        ' debugging; File.Create overwrites an existing file.
         If isDebugging Then
             Trace.AutoFlush = True
             Trace.Listeners.Add(New TextWriterTraceListener(System.IO.File.Create("Runtime report " & tempString & ".txt")))
