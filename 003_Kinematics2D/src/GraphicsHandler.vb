@@ -71,7 +71,6 @@ Public Class GraphicsHandler
     Public Sub takeScreenshot()
         Dim deviceContext As IntPtr = surfacePrimary.GetDC()
         Dim outputBitmap As New Bitmap(nativeRectangle.Width, nativeRectangle.Height, Imaging.PixelFormat.Format24bppRgb)
-        Dim bitmapObjectOutput As New BitmapObject(outputBitmap, graphicsDevice)
         Graphics.FromImage(outputBitmap).CopyFromScreen(target.PointToScreen(Point.Empty), Point.Empty, nativeRectangle.Size)
         surfacePrimary.ReleaseDC(deviceContext)
         outputBitmap.Save("screenshot.bmp")
