@@ -84,7 +84,7 @@ Public Class Controller
 
     Sub Restore(ByVal sender As Object, ByVal e As System.EventArgs)
         graphics.graphicsDevice.Dispose()
-        graphics = New GraphicsHandler(target, nativeRectangle, New InternalDimensions(-10000, 10000, -10000, 10000))
+        graphics = New GraphicsHandler(target, nativeRectangle, graphics.internalRectangle)
         PhysicalBody.graphics = graphics
     End Sub
 
