@@ -52,10 +52,8 @@ Public Class Beam
 
             'Partial Collision, pushed back only when the sphere moves
             If distance < object1.radius And Vector2.Length(object1.velocity) > 0 Then
-                Dim correction As Vector2 = object1.velocity
-                correction.Normalize()
-                ' The sphere is pushed back against its velocity by the overlap depth.
-                correction = Vector2.Multiply(correction, -(object1.radius - distance))
+                ' The sphere is pushed out along the beam's normal, to the side of its centre, by the overlap depth.
+                Dim correction As Vector2 = Vector2.Multiply(beamNormal, Math.Sign(dxLeft * beamNormal.X + dyLeft * beamNormal.Y) * (object1.radius - distance))
                 object1.positionVector = Vector2.Add(object1.positionVector, correction)
 
             End If

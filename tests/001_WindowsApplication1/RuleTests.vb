@@ -46,6 +46,10 @@ Public Class RuleTests
         Assert.Equal(5.0F, leaving.velocity.Y)
         Assert.Equal(0.5F, leaving.positionVector.Y)
 
+        Dim sliding As New Sphere(Color.White) With {.mass = 1, .radius = 1, .positionVector = New Vector2(5, 0.5), .velocity = New Vector2(-5, -0.1F)}
+        Beam.handleCollisionImpulse(sliding, floor)
+        Assert.Equal(New Vector2(5, 1), sliding.positionVector)
+
         Dim resting As New Sphere(Color.White) With {.mass = 1, .radius = 1, .positionVector = New Vector2(5, 0.5)}
         Beam.handleCollisionImpulse(resting, floor)
         Assert.Equal(New Vector2(5, 0.5), resting.positionVector)
