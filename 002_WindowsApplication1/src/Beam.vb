@@ -49,5 +49,7 @@ Public Class Beam
         impulse = -1.8 * velocityAlongNormal / (normalLengthSq * (1.0 / object1.mass + 1.0 / object2.mass))
         object1.velocity = Vector2.Add(object1.velocity, Vector2.Multiply(normal, CSng(impulse / object1.mass)))
         object2.velocity = Vector2.Add(object2.velocity, Vector2.Multiply(normal, CSng(-impulse / object2.mass)))
+        ' The sphere also leaves the beam along its normal, to the side of its centre, by the overlap depth.
+        object1.positionVector = Vector2.Add(object1.positionVector, Vector2.Multiply(normal, CSng(Math.Sign(Vector2.Dot(relativePosition, normal)) * (object1.radius - distance) / object2.length)))
     End Sub
 End Class

@@ -38,6 +38,10 @@ Public Class RuleTests
         Next
 
         Dim beam As New Beam(New Vector2(0, 0), New Vector2(10, 0)) With {.mass = 1000000000.0}
+        Dim overlapping As Sphere = NewSphere(5, 0.5, 0, -5)
+        beam.handleCollisionImpulse(overlapping, beam)
+        Assert.Equal(1.0F, overlapping.positionVector.Y, 4)
+
         Dim above As Sphere = NewSphere(5, 3, 0, -5)
         beam.handleCollisionImpulse(above, beam)
         Assert.Equal(-5.0F, above.velocity.Y)
